@@ -1,0 +1,14 @@
+CREATE TABLE IF NOT EXISTS language (LangID INT PRIMARY KEY, LangName VARCHAR(50), IsAvailable TINYINT);
+CREATE TABLE IF NOT EXISTS inventoryview (InventoryID INT PRIMARY KEY, InventoryName VARCHAR(100), ViewFromProductLevelID INT);
+CREATE TABLE IF NOT EXISTS staffroleaccessinventory (StaffRoleID INT, ProductLevelID INT, PRIMARY KEY (StaffRoleID, ProductLevelID));
+CREATE TABLE IF NOT EXISTS staffs (StaffID INT PRIMARY KEY, StaffLogin VARCHAR(50) UNIQUE, StaffPassword VARCHAR(40), StaffFirstName VARCHAR(50), StaffLastName VARCHAR(50), StaffRoleID INT, LangID INT);
+CREATE TABLE IF NOT EXISTS currentstaffaccessdocument (DocumentID INT, StaffID INT);
+CREATE TABLE IF NOT EXISTS currentstaffaccessdocumentbatch (BatchID INT, StaffID INT);
+CREATE TABLE IF NOT EXISTS Zenvovex_ConfigEstimateDate (EstimateDate DATE);
+CREATE TABLE IF NOT EXISTS Zenvovex_forecast (ProductID INT);
+CREATE TABLE IF NOT EXISTS Zenvovex_EstimatePurchase (ProductID INT);
+CREATE TABLE IF NOT EXISTS Zenvovex_EstimatePurchaseByUnitSetting (ProductID INT);
+INSERT IGNORE INTO language VALUES (1, 'English', 1), (2, 'Thai', 1), (3, 'Chinese', 0);
+INSERT IGNORE INTO inventoryview VALUES (1, 'Main Shop', 1);
+INSERT IGNORE INTO staffroleaccessinventory VALUES (1, 1);
+INSERT IGNORE INTO staffs VALUES (1, 'admin', UPPER(SHA1('admin')), 'Shop', 'Admin', 1, 2);
