@@ -72,11 +72,12 @@ Public Class LoginTests
 
     <Fact>
     Public Sub SignInReleasesOnlyThatStaffsHeldDocuments()
-        For Each t As String In {"currentstaffaccessdocument", "currentstaffaccessdocumentbatch"}
+        Dim tables() As String = {"currentstaffaccessdocument", "currentstaffaccessdocumentbatch"}
+        For Each t As String In tables
             Sql("DELETE FROM " & t & "; INSERT INTO " & t & " VALUES (1, 1), (2, 2)")
         Next
         Post("admin")
-        For Each t As String In {"currentstaffaccessdocument", "currentstaffaccessdocumentbatch"}
+        For Each t As String In tables
             Assert.Equal("2", Sql("SELECT GROUP_CONCAT(StaffID) FROM " & t))
         Next
     End Sub
