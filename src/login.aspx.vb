@@ -61,7 +61,7 @@ Public Class login
 
             End If
         Catch ex As Exception
-
+            outMessage.InnerHtml = ex.Message.ToString
         End Try
 
 
@@ -150,7 +150,7 @@ Public Class login
                 FormsAuthentication.SetAuthCookie(uName, chkPersist.Checked)
                 redirectUrl = FormsAuthentication.GetRedirectUrl(uName, chkPersist.Checked)
                 pms_url = "LangID=" & lang.ToString & "&StaffRoleID=" & roleID.ToString & "&StaffID=" & staffID.ToString & "&InvenID=" & ConfigurationSettings.AppSettings.Item("DBShopId")
-                redirectUrl = redirectUrl & "?" & pms_url
+                redirectUrl = redirectUrl & If(redirectUrl.Contains("?"), "&", "?") & pms_url
 
                 Response.Redirect(redirectUrl, False)
             Else

@@ -13,12 +13,12 @@ Public Class LoginTests
         End Using
     End Function
 
-    Shared Function Post(ByVal pwd As String, Optional ByVal lang As String = "0", Optional ByVal shop As String = "1") As HttpResponseMessage
+    Shared Function Post(ByVal pwd As String, Optional ByVal lang As String = "0", Optional ByVal shop As String = "1", Optional ByVal query As String = "") As HttpResponseMessage
         Dim form As New Dictionary(Of String, String) From {{"txtUsr", "admin"}, {"txtPwd", pwd}, {"ddlLanguage", lang}, {"shopid", shop}, {"btnLogIn", "Log In"}}
-        For Each m As Match In Regex.Matches(Http.GetStringAsync(Site).Result, "name=""(__\w+)"" id=""\1"" value=""([^""]*)""")
+        For Each m As Match In Regex.Matches(Http.GetStringAsync(Site & query).Result, "name=""(__\w+)"" id=""\1"" value=""([^""]*)""")
             form(m.Groups(1).Value) = m.Groups(2).Value
         Next
-        Return Http.PostAsync(Site, New FormUrlEncodedContent(form)).Result
+        Return Http.PostAsync(Site & query, New FormUrlEncodedContent(form)).Result
     End Function
 
     Shared Function HasAuthCookie(ByVal res As HttpResponseMessage) As Boolean
@@ -41,6 +41,7 @@ Public Class LoginTests
         Assert.EndsWith("?LangID=2&StaffRoleID=1&StaffID=1&InvenID=1", res.Headers.Location.ToString())
         Assert.True(HasAuthCookie(res))
         Assert.EndsWith("?LangID=1&StaffRoleID=1&StaffID=1&InvenID=1", Post("admin", "1").Headers.Location.ToString())
+        Assert.EndsWith("/index.aspx?a=1&LangID=2&StaffRoleID=1&StaffID=1&InvenID=1", Post("admin", query:="?ReturnUrl=%2findex.aspx%3fa%3d1").Headers.Location.ToString())
     End Sub
 
     <Fact>
