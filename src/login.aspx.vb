@@ -56,7 +56,7 @@ Public Class login
             RegisterText.Visible = False
             showLogin.Visible = True
             If Not Page.IsPostBack Then
-                GetLanguate()
+                GetLanguage()
                 GetInventoryName()
 
             End If
@@ -164,7 +164,7 @@ Public Class login
     Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
         objCnn.Close()
     End Sub
-    Sub GetLanguate()
+    Sub GetLanguage()
         Dim dt As New DataTable
         dt = getCnn.List("select * from language where IsAvailable=1", objCnn)
         ddlLanguage.Items.Clear()
