@@ -61,7 +61,7 @@ Public Class login
 
             End If
         Catch ex As Exception
-            outMessage.InnerHtml = ex.Message.ToString
+            outMessage.InnerHtml = ex.Message
         End Try
 
 
@@ -102,7 +102,7 @@ Public Class login
 
             Dim passHashed As String = FormsAuthentication.HashPasswordForStoringInConfigFile(passWd, "SHA1")
             Dim isValid As Boolean = False, lang As Integer = 0, staffID As Integer, roleID As Integer
-            Dim FULLName As String = "", redirectUrl As String = "", EstimationDate As Integer = 0
+            Dim FULLName As String = "", redirectUrl As String = ""
             Dim dtStaff As New DataTable, dt As New DataTable
             Dim currDate As Date = Now.Date, EstimateDate As Date
             Try
@@ -142,11 +142,9 @@ Public Class login
                     lang = 2
                 Else
                     Session("LangID") = lang
-                    lang = lang
                 End If
                 Session("StaffID") = staffID
 
-                redirectUrl = ""
                 FormsAuthentication.SetAuthCookie(uName, chkPersist.Checked)
                 redirectUrl = FormsAuthentication.GetRedirectUrl(uName, chkPersist.Checked)
                 pms_url = "LangID=" & lang.ToString & "&StaffRoleID=" & roleID.ToString & "&StaffID=" & staffID.ToString & "&InvenID=" & ConfigurationSettings.AppSettings.Item("DBShopId")
@@ -157,7 +155,7 @@ Public Class login
                 outMessage.InnerHtml = "<b>Invalid credentials</b> please re-enter..."
             End If
         Catch ex As Exception
-            outMessage.InnerHtml = ex.Message.ToString
+            outMessage.InnerHtml = ex.Message
         End Try
     End Sub
 
